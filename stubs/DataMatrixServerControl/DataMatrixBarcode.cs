@@ -50,7 +50,6 @@ namespace IDAutomation.DataMatrixServerControl
 
 		private string dataToEncode = "12345678";
 		private string xDimensionCM = "0.1", leftMarginCM = "0.2", topMarginCM = "0.2";
-		private double xDimension = 0.1, leftMargin = 0.2, topMargin = 0.2;
 
 		public int ImageResolution = 96;
 		public bool ApplyTilde;
@@ -68,19 +67,19 @@ namespace IDAutomation.DataMatrixServerControl
 		public string XDimensionCM
 		{
 			get { return xDimensionCM; }
-			set { xDimension = Centimetres(value); xDimensionCM = value; }
+			set { Centimetres(value); xDimensionCM = value; }
 		}
 
 		public string LeftMarginCM
 		{
 			get { return leftMarginCM; }
-			set { leftMargin = Centimetres(value); leftMarginCM = value; }
+			set { Centimetres(value); leftMarginCM = value; }
 		}
 
 		public string TopMarginCM
 		{
 			get { return topMarginCM; }
-			set { topMargin = Centimetres(value); topMarginCM = value; }
+			set { Centimetres(value); topMarginCM = value; }
 		}
 
 		private static double Centimetres(string value)
@@ -88,9 +87,9 @@ namespace IDAutomation.DataMatrixServerControl
 			return double.Parse(value, NumberStyles.Float, CultureInfo.InvariantCulture);
 		}
 
-		private int Pixels(double centimetres)
+		private int Pixels(string centimetres)
 		{
-			return (int)Math.Round(centimetres / 2.54 * ImageResolution);
+			return (int)Math.Round(Centimetres(centimetres) / 2.54 * ImageResolution);
 		}
 
 		/// <summary>
@@ -125,7 +124,7 @@ namespace IDAutomation.DataMatrixServerControl
 				symbol = new DataMatrixWriter().encode(data, BarcodeFormat.DATA_MATRIX, 0, 0, options.Hints);
 			}
 
-			int module = Math.Max(1, Pixels(xDimension)), left = Pixels(leftMargin), top = Pixels(topMargin);
+			int module = Math.Max(1, Pixels(xDimensionCM)), left = Pixels(leftMarginCM), top = Pixels(topMarginCM);
 			int width = symbol.Width * module + 2 * left, height = symbol.Height * module + 2 * top, angle = (int)RotationAngle;
 			if (angle == 90 || angle == 270)
 			{
