@@ -240,16 +240,22 @@ Public Class GenerateImage
             ' above runs before the bitmap is requested here.
             If Request.Params.Get("FORMAT").Equals("GIF") Then
                 Response.ContentType = "image/gif"
-                DataMatrixBarcode1.GetBitmapImageForBinaryStream().Save(Response.OutputStream, ImageFormat.Gif)
+                Using image As Bitmap = DataMatrixBarcode1.GetBitmapImageForBinaryStream()
+                    image.Save(Response.OutputStream, ImageFormat.Gif)
+                End Using
             Else
                 Response.ContentType = "image/jpeg"
-                DataMatrixBarcode1.GetBitmapImageForBinaryStream().Save(Response.OutputStream, ImageFormat.Jpeg)
+                Using image As Bitmap = DataMatrixBarcode1.GetBitmapImageForBinaryStream()
+                    image.Save(Response.OutputStream, ImageFormat.Jpeg)
+                End Using
             End If
         Else
             ' When FORMAT is absent or empty, the output is a JPEG, the same as an unrecognized
             ' value.
             Response.ContentType = "image/jpeg"
-            DataMatrixBarcode1.GetBitmapImageForBinaryStream().Save(Response.OutputStream, ImageFormat.Jpeg)
+            Using image As Bitmap = DataMatrixBarcode1.GetBitmapImageForBinaryStream()
+                image.Save(Response.OutputStream, ImageFormat.Jpeg)
+            End Using
         End If
 
     End Sub                 'CLOSES METHOD

@@ -269,19 +269,28 @@ namespace DataMatrixStreamCS
 				if (Request.Params.Get("FORMAT").Equals("GIF")) 
 				{
 					Response.ContentType = "image/gif";
-					((System.Drawing.Image)DataMatrixBarcode1.GetBitmapImageForBinaryStream()).Save(Response.OutputStream, System.Drawing.Imaging.ImageFormat.Gif);
+					using (System.Drawing.Image image = DataMatrixBarcode1.GetBitmapImageForBinaryStream())
+					{
+						image.Save(Response.OutputStream, System.Drawing.Imaging.ImageFormat.Gif);
+					}
 				}
 				else 
 				{
 					Response.ContentType = "image/jpeg";
-					((System.Drawing.Image)DataMatrixBarcode1.GetBitmapImageForBinaryStream()).Save(Response.OutputStream, System.Drawing.Imaging.ImageFormat.Jpeg);
+					using (System.Drawing.Image image = DataMatrixBarcode1.GetBitmapImageForBinaryStream())
+					{
+						image.Save(Response.OutputStream, System.Drawing.Imaging.ImageFormat.Jpeg);
+					}
 				}
 			}
 			else 
 			{
 				// With no FORMAT the output is JPEG, the same as for an unrecognised format.
 				Response.ContentType = "image/jpeg";
-				((System.Drawing.Image)DataMatrixBarcode1.GetBitmapImageForBinaryStream()).Save(Response.OutputStream, System.Drawing.Imaging.ImageFormat.Jpeg);
+				using (System.Drawing.Image image = DataMatrixBarcode1.GetBitmapImageForBinaryStream())
+				{
+					image.Save(Response.OutputStream, System.Drawing.Imaging.ImageFormat.Jpeg);
+				}
 			}
 		}
 
