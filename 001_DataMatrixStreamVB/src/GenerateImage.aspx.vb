@@ -47,9 +47,6 @@ Public Class GenerateImage
 #End Region
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
-        ' Used as the right-hand side of the tilde comparisons below.
-        Dim trueValue As Boolean = True
-
         'IMAGE PARAMETERS VALUES
 
         'DATA TO ENCODE PARAMETER
@@ -98,7 +95,7 @@ Public Class GenerateImage
             tildeParam = Request.Params.Get("PT")
             ' Only these seven exact spellings enable tilde processing. "YES", "On" or "1" fall to
             ' the Else branch and set ApplyTilde to False.
-            If tildeParam.Equals("Y") = trueValue Or tildeParam.Equals("Yes") = trueValue Or tildeParam.Equals("True") = trueValue Or tildeParam.Equals("TRUE") = trueValue Or tildeParam.Equals("true") = trueValue Or tildeParam.Equals("yes") = trueValue Or tildeParam.Equals("y") Then
+            If tildeParam.Equals("Y") Or tildeParam.Equals("Yes") Or tildeParam.Equals("True") Or tildeParam.Equals("TRUE") Or tildeParam.Equals("true") Or tildeParam.Equals("yes") Or tildeParam.Equals("y") Then
                 DataMatrixBarcode1.ApplyTilde = True
             Else
                 DataMatrixBarcode1.ApplyTilde = False
