@@ -64,15 +64,15 @@ namespace DataMatrixStreamCS
 				catch  {}
 			}
 
-			String Mod;
+			String tildeParam;
 			if (Request.Params.Get("PT") != "" && Request.Params.Get("PT") != null) 
 			{
 				//Apply/Process tilde escape codes. Pass in Y, Yes or True to enable; any other value disables.
-				Mod = Request.Params.Get("PT");
+				tildeParam = Request.Params.Get("PT");
 				
 				// The comparisons are case-sensitive and accept only these seven spellings. "YES",
 				// "tRue" or "1" turn tilde processing off rather than leaving it unchanged.
-				if (Mod.Equals("Y") || Mod.Equals("Yes") || Mod.Equals("True") || Mod.Equals("TRUE") || Mod.Equals("true") || Mod.Equals("yes") || Mod.Equals("y")) 
+				if (tildeParam.Equals("Y") || tildeParam.Equals("Yes") || tildeParam.Equals("True") || tildeParam.Equals("TRUE") || tildeParam.Equals("true") || tildeParam.Equals("yes") || tildeParam.Equals("y")) 
 				{
 					DataMatrixBarcode1.ApplyTilde = true;
 				}
@@ -105,18 +105,18 @@ namespace DataMatrixStreamCS
 				}
 			}
 
-			// Reused below to hold the parsed PFMT value.
-			int MODE;
+			// Holds the parsed MODE value, then the parsed PFMT value.
+			int parsedValue;
 			if (Request.Params.Get("MODE") != "" && Request.Params.Get("MODE") != null) 
 			{
 				try 
 				{
 
-					MODE =  Convert.ToInt32(Request.Params.Get("MODE"));
+					parsedValue =  Convert.ToInt32(Request.Params.Get("MODE"));
 					// Values outside 0–4, and text that fails to parse, end in
 					// AutomaticShapeSquare. So "4", "7" and "x" all give the same mode.
 					// Renumbering cases changes what existing request URLs produce.
-					switch (MODE) 
+					switch (parsedValue) 
 					{
 						case 0 : 
 							DataMatrixBarcode1.EncodingMode = IDAutomation.DataMatrixServerControl.DataMatrixBarcode.EncodingModes.AutomaticShapeMinimumSizeHigherSpeed;
@@ -149,12 +149,12 @@ namespace DataMatrixStreamCS
 				try 
 				{
 
-					MODE =  Convert.ToInt32(Request.Params.Get("PFMT"));
+					parsedValue =  Convert.ToInt32(Request.Params.Get("PFMT"));
 					// 0 selects automatic sizing and 1–24 select the square sizes in ascending
 					// order, for example 1 gives 10x10 and 24 gives 144x144. 25–30 select the
 					// remaining formats in the order listed. Any other number, or unparsable text,
 					// falls back to AutomaticSize.
-					switch (MODE) 
+					switch (parsedValue) 
 					{
 						case 0 : 
 							DataMatrixBarcode1.PreferredFormat = IDAutomation.DataMatrixServerControl.DataMatrixBarcode.PreferredFormats.AutomaticSize;
